@@ -33,7 +33,7 @@ Public Class DownloadFile
                                                            Net.SecurityProtocolType.Tls11 Or
                                                            Net.SecurityProtocolType.Tls12
 
-                Dim netPath = Path.Combine("https://updates.example/Erp12/70", netFileName)
+                Dim netPath = Path.Combine(If(Configuration.ConfigurationManager.AppSettings("GuncellemeAdresi"), "https://updates.example/Erp12/70"), netFileName)
 
                 My.Computer.Network.DownloadFile(netPath, netFileName, "", "", False, 15000, True)
                 Unzip(netFileName)
@@ -54,7 +54,7 @@ Public Class DownloadFile
                                                            Net.SecurityProtocolType.Tls11 Or
                                                            Net.SecurityProtocolType.Tls12
 
-                Dim netPath = Path.Combine("https://mirror.example/Erp12/70", netFileName)
+                Dim netPath = Path.Combine(If(Configuration.ConfigurationManager.AppSettings("YedekGuncellemeAdresi"), "https://mirror.example/Erp12/70"), netFileName)
 
                 My.Computer.Network.DownloadFile(netPath, netFileName, "", "", False, 15000, True)
                 Unzip(netFileName)
@@ -106,7 +106,7 @@ Public Class DownloadFile
     Function InternetBaglantisiVarmi() As Boolean
         Try
             If My.Computer.Network.IsAvailable Then
-                Return My.Computer.Network.Ping("8.8.8.8")
+                Return My.Computer.Network.Ping(If(Configuration.ConfigurationManager.AppSettings("PingAdresi"), "8.8.8.8"))
             Else
                 Return False
             End If

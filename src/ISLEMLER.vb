@@ -416,7 +416,7 @@ Public Class ISLEMLER
             ' The fixed list is put first, so its tables claim their IDs before the others. Remove
             ' takes only the first match, so a name listed twice by the query stays twice.
             Dim listesiniAl As List(Of String) = DataDapper.GetList(Of String)("SELECT name FROM SEQUNCES_YENILEME_TABLOLARI", Data)
-            For Each str In sorgularimiz
+            For Each str As String In sorgularimiz
                 If listesiniAl.Contains(str) Then
                     listesiniAl.Remove(str)
                 End If

@@ -4,7 +4,7 @@ Module Modul
         ' Ping exceptions are caught, so any failure returns False instead of throwing.
         Try
             If My.Computer.Network.IsAvailable Then
-                Return My.Computer.Network.Ping("8.8.8.8")
+                Return My.Computer.Network.Ping(If(Configuration.ConfigurationManager.AppSettings("PingAdresi"), "8.8.8.8"))
             End If
         Catch
         End Try

@@ -52,8 +52,17 @@ Public Class Servis
         Dim exePath = Path.GetDirectoryName(AppDomain.CurrentDomain.GetData("APP_CONFIG_FILE").ToString())
         Dim cinfoFile = Path.Combine(exePath, exen)
         AppDomain.CurrentDomain.SetData("APP_CONFIG_FILE", cinfoFile)
+        ' Mono reads the file name from the domain's own setup, which SetData leaves unchanged.
+        Dim kurulum = GetType(AppDomain).GetProperty("SetupInformationNoCopy", BindingFlags.NonPublic Or BindingFlags.Instance)
+        If kurulum IsNot Nothing Then CType(kurulum.GetValue(AppDomain.CurrentDomain), AppDomainSetup).ConfigurationFile = cinfoFile
     End Sub
     Private Shared Sub ResetConfiguration()
+        ' Mono keeps the loaded configuration in configSystem; a new one reads the file again.
+        Dim monoConfig = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static)
+        If monoConfig IsNot Nothing Then
+            monoConfig.SetValue(Nothing, Activator.CreateInstance(monoConfig.GetValue(Nothing).GetType(), True))
+            Return
+        End If
         GetType(ConfigurationManager).GetField("s_initState", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, 0)
         GetType(ConfigurationManager).GetField("s_configSystem", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
 
