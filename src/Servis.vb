@@ -398,8 +398,8 @@ Public Class Servis
                 "DELETE From [dbo].[CARI_YETKILILER]",
                 "DELETE From [dbo].[STOK_SATICI_KODU]",
                 "DELETE From [dbo].[STOK]",
-                "DELETE From [dbo].[CARI_PERSONEL] WHERE CARI NOT IN(SELECT VARSAYILANCARI FROM FIRMA_SABITERI)",
-                "DELETE From [dbo].[CARI] WHERE ID NOT IN(SELECT VARSAYILANCARI FROM FIRMA_SABITERI)"}
+                "DELETE From [dbo].[CARI_PERSONEL] WHERE CARI NOT IN(SELECT VARSAYILANCARI FROM FIRMASABITLERI)",
+                "DELETE From [dbo].[CARI] WHERE ID NOT IN(SELECT VARSAYILANCARI FROM FIRMASABITLERI)"}
     End Function
     Private Sub PosBosalt_Click(sender As Object, e As EventArgs) Handles PosBosalt.Click
         hatalar.Items.Clear()
