@@ -89,7 +89,7 @@ Public Class DownloadFile
         _StartInfo.Arguments = _Param
         _StartInfo.CreateNoWindow = True
         _StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-        _StartInfo.WorkingDirectory = workingDirectory & Convert.ToString("\")
+        _StartInfo.WorkingDirectory = workingDirectory & Path.DirectorySeparatorChar
         Dim _Process As Process = New Process()
         _Process.StartInfo = _StartInfo
         _Process.Start()
