@@ -37,5 +37,8 @@ if [ "$kip" = start ]; then
     grep -m1 READY <&"${COPROC[0]}"
     xvfb-run -a -s "-screen 0 1600x1000x24" mono servis.exe
 else
-    xvfb-run -a -s "-screen 0 1600x1000x24" mono xunit.console.exe servis.Tests.dll -noappdomain -parallel none "$@"
+    set -o pipefail
+    xvfb-run -a -s "-screen 0 1600x1000x24" mono xunit.console.exe servis.Tests.dll -noappdomain -parallel none "$@" | tee xunit.log || rc=$?
+    sed -nE 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/echo "$((\1-\2-\3-\4)) passed, $((\2+\3)) failed, \4 skipped"/p' xunit.log | bash
+    exit ${rc:-0}
 fi

@@ -64,4 +64,20 @@ Public Class AnaPencereTest
                      Assert.Equal("satir bir", Clipboard.GetText())
                  End Sub)
     End Sub
+    <Fact>
+    Public Sub Ilerleme_cubugu_konum_bolu_en_cok_ve_degeri_yazar()
+        Calistir(Sub()
+                     Dim f = YeniServis()
+                     Dim yazi = ""
+                     AddHandler f.PB.CustomDisplayText, Sub(s, e) yazi = e.DisplayText
+                     f.PB.Properties.Maximum = 6
+                     f.PB.PerformStep()
+                     f.PB.PerformStep()
+                     f.PB.DrawToBitmap(New Bitmap(200, 20), New Rectangle(0, 0, 200, 20))
+                     Assert.Equal("2/6  2", yazi)
+                     f.PB.Reset()
+                     f.PB.DrawToBitmap(New Bitmap(200, 20), New Rectangle(0, 0, 200, 20))
+                     Assert.Equal("", yazi)
+                 End Sub)
+    End Sub
 End Class

@@ -13,7 +13,10 @@ Public Module Ortam
     Private Sunucu As Process
 
     Sub New()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Sunucu IsNot Nothing AndAlso Not Sunucu.HasExited Then Sunucu.Kill()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
+                                                            If Sunucu IsNot Nothing AndAlso Not Sunucu.HasExited Then Sunucu.Kill()
+                                                            If Kontrol IsNot Nothing Then Kontrol.Invoke(New Action(AddressOf Application.ExitThread))
+                                                        End Sub
     End Sub
 
     Public Sub Calistir(ByVal islem As Action)
