@@ -48,7 +48,7 @@ Public Class AnaPencereTest
         Calistir(Sub()
                      Dim f = YeniServis()
                      f.Hizlandirici.PerformClick()
-                     Assert.True(File.Exists(goruntu), String.Join(" | ", f.hatalar.Items.Cast(Of Object)))
+                     Assert.True(File.Exists(goruntu), Satirlar(f))
                      f.HizlandiriciyiKaldir.PerformClick()
                      Assert.False(File.Exists(goruntu))
                  End Sub)

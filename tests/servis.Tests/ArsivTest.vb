@@ -3,10 +3,6 @@ Public Class ArsivTest
 
     Private Const Indeksler = "SELECT count(*) FROM sqlite_master WHERE type='index' AND name LIKE 'IX_%'"
 
-    Private Shared Function Satirlar(ByVal f As servis.Servis) As String
-        Return String.Join(" | ", f.hatalar.Items.Cast(Of Object))
-    End Function
-
     <Fact>
     Public Sub Indexle_indeksleri_yeniler_istatistikleri_siler_snapshot_acar()
         TazeVeri()

@@ -64,6 +64,11 @@ Public Module Ortam
         Return f
     End Function
 
+    ''' <summary>The lines of the main window's list.</summary>
+    Public Function Satirlar(ByVal f As servis.Servis) As String
+        Return String.Join(" | ", f.hatalar.Items.Cast(Of Object))
+    End Function
+
     Public Sub TazeVeri()
         If Sunucu IsNot Nothing AndAlso Not Sunucu.HasExited Then
             Sunucu.Kill()

@@ -1,10 +1,6 @@
 ''' <summary>The main window's jobs on the sample database ERP, each from its button.</summary>
 Public Class VeritabaniTest
 
-    Private Shared Function Satirlar(ByVal f As servis.Servis) As String
-        Return String.Join(" | ", f.hatalar.Items.Cast(Of Object))
-    End Function
-
     <Fact>
     Public Sub Sequences_yenilenir()
         TazeVeri()
