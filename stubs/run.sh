@@ -9,7 +9,7 @@ if [ -z "$SERVIS_AG" ]; then
     if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v unar >/dev/null; then
         apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb xauth unar >/dev/null
     fi
-    for p in stubs/SqlServer stubs/UpdateServer src tests/servis.Tests; do
+    for p in stubs/SqlServer stubs/UpdateServer tests/servis.Tests; do  # the tests build src too
         dotnet build -v q -nologo "$kok/$p" | grep -E " error |rror\(s\)" | sort -u
     done
     # WinRAR stand-in in Mono's registry.
