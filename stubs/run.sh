@@ -29,8 +29,10 @@ export SERVIS_SQLSERVER="$kok/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --
  --db ESKI=$d/schema.sql,$d/eski.sql --db YENI=$d/schema.sql,$d/yeni.sql"
 cikti="$kok/src/bin/Debug/net48"
 [ "$kip" = start ] || cikti="$kok/tests/servis.Tests/bin/Debug/net48"
-# The ERP's and the POS's config files beside the program, naming this computer.
+# The ERP's and the POS's config files beside the program, naming this computer, and the POS
+# program's stand-in (what +Pos / -Pos compile): a copy of servis.exe, any .NET executable serves.
 for f in Erp12 P_POS; do sed "s/COMPUTERNAME/$(hostname)/" "$kok/stubs/$f.exe.config" > "$cikti/$f.exe.config"; done
+cp "$cikti/servis.exe" "$cikti/P_POS.exe"
 cd "$cikti"
 if [ "$kip" = start ]; then
     coproc dotnet $SERVIS_SQLSERVER

@@ -238,6 +238,24 @@ Public Class SimpleButton
     End Sub
 
     Public ReadOnly Property Appearance As Utils.AppearanceObject
+
+    ' Mono's button leaves its caption out when no whole line of it fits the text area (the client
+    ' area less 4 px a side); the editor draws its caption there all the same.
+    Protected Overrides Sub OnPaint(e As PaintEventArgs)
+        MyBase.OnPaint(e)
+        Dim area = Rectangle.Inflate(ClientRectangle, -4, -4)
+        Dim chars = 0, lines = 0
+        Using format As New StringFormat(StringFormatFlags.LineLimit)
+            e.Graphics.MeasureString(Text, Font, area.Size, format, chars, lines)
+        End Using
+        If lines > 0 Then Return
+        Dim flags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoClipping
+        If Enabled Then
+            TextRenderer.DrawText(e.Graphics, Text, Font, area, ForeColor, flags)
+        Else
+            ControlPaint.DrawStringDisabled(e.Graphics, Text, Font, BackColor, area, flags)
+        End If
+    End Sub
 End Class
 
 Public Class TextEdit

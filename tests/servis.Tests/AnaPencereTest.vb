@@ -43,7 +43,6 @@ Public Class AnaPencereTest
 
     <Fact>
     Public Sub Pos_hizlandirici_yerel_goruntuyu_kurar_ve_kaldirir()
-        File.Copy(Path.Combine(Klasor, "servis.exe"), Path.Combine(Klasor, "P_POS.exe"), True)
         Dim goruntu = Path.Combine(Klasor, "P_POS.exe.so")
         Calistir(Sub()
                      Dim f = YeniServis()
