@@ -109,10 +109,11 @@ Public Class DEVIR
                 End If
 
                 ' In INFORMATION_SCHEMA, -1 means a MAX-length type. A value of 0 or less other
-                ' than -1 leaves the column unchanged.
+                ' than -1 leaves the column unchanged, as does a YENI column that is already
+                ' MAX or longer: columns are only widened.
                 If maxLen = -1 Then
                     _dbl.SaveRow("ALTER TABLE dbo.[" & Replace(CStr(tableName), "]", "]]") & "] ALTER COLUMN ACIKLAMA nvarchar(MAX)", YENI.Text)
-                ElseIf maxLen > 0 Then
+                ElseIf maxLen > 0 AndAlso tableAciklamaUzunlugu <> -1 AndAlso maxLen > tableAciklamaUzunlugu Then
                     _dbl.SaveRow("ALTER TABLE dbo.[" & Replace(CStr(tableName), "]", "]]") & "] ALTER COLUMN ACIKLAMA nvarchar(" & maxLen & ")", YENI.Text)
                 End If
             Next

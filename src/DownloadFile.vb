@@ -35,7 +35,7 @@ Public Class DownloadFile
 
                 Dim netPath = Path.Combine(If(Configuration.ConfigurationManager.AppSettings("GuncellemeAdresi"), "https://updates.example/Erp12/70"), netFileName)
 
-                My.Computer.Network.DownloadFile(netPath, netFileName, "", "", False, 15000, True)
+                My.Computer.Network.DownloadFile(netPath, Path.Combine(System.Windows.Forms.Application.StartupPath, netFileName), "", "", False, 15000, True)
                 Unzip(netFileName)
                 Return True
             Else
@@ -56,7 +56,7 @@ Public Class DownloadFile
 
                 Dim netPath = Path.Combine(If(Configuration.ConfigurationManager.AppSettings("YedekGuncellemeAdresi"), "https://mirror.example/Erp12/70"), netFileName)
 
-                My.Computer.Network.DownloadFile(netPath, netFileName, "", "", False, 15000, True)
+                My.Computer.Network.DownloadFile(netPath, Path.Combine(System.Windows.Forms.Application.StartupPath, netFileName), "", "", False, 15000, True)
                 Unzip(netFileName)
                 Return True
             Else
@@ -82,7 +82,7 @@ Public Class DownloadFile
         Dim _UnRarFile As String = _RegistryKey.GetValue("").ToString
         _UnRarFile = _UnRarFile.Substring(1, _UnRarFile.Length - 7)
         _RegistryKey.Close()
-        Dim _Param As String = Convert.ToString(Convert.ToString(" X  """) & rarPaht & """  """) & workingDirectory & """"
+        Dim _Param As String = Convert.ToString(Convert.ToString(" X -o+ """) & rarPaht & """  """) & workingDirectory & """"
         Dim _StartInfo As ProcessStartInfo = New ProcessStartInfo
         _StartInfo.UseShellExecute = False
         _StartInfo.FileName = _UnRarFile
@@ -94,6 +94,7 @@ Public Class DownloadFile
         _Process.StartInfo = _StartInfo
         _Process.Start()
         _Process.WaitForExit()
+        _Process.Dispose()
         Try
             Dim _FtpFile As System.IO.FileInfo = New IO.FileInfo(rarPaht)
             _FtpFile.Delete()

@@ -171,7 +171,7 @@ Public Class ISLEMLER
         Dim sorgu As String = "ALL_CONSTRAIT"
         Dim dt = dbl.GetDataTable(sorgu, Data)
         DegistiEvent("Constrait siliniyor")
-        If dt.Rows.Count > 0 Then
+        If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
             Dim t = dt.Rows.Count - 1
             For i = 0 To t
                 sorgu = dt.Rows(i)("ST").ToString()
@@ -187,8 +187,9 @@ Public Class ISLEMLER
                 Dim dbl = New DataLayer
                 Dim sorgu As String = "ALL_CONSTRAIT_ADD"
                 ' Read once, before the first ConstraitSil, and replayed after each pass to put
-                ' the constraints back.
+                ' the constraints back. Unread, no constraint is dropped.
                 Dim dt = dbl.GetDataTable(sorgu, Data)
+                If IsNothing(dt) Then Return False
                 ' Two passes, each dropping constraints, running the script and restoring
                 ' constraints, so a statement that failed in the first pass is tried again in the
                 ' second.
@@ -231,7 +232,7 @@ Public Class ISLEMLER
                     End If
                 Next
                 ' Returns True once both passes end, even if statements failed. False only means
-                ' the archive or the script file was not available.
+                ' the archive, the script file or the constraint list was not available.
                 Return True
             End If
         End If
@@ -246,6 +247,7 @@ Public Class ISLEMLER
                 Dim dbl = New DataLayer
                 Dim sorgu As String = "ALL_CONSTRAIT_ADD"
                 Dim dt = dbl.GetDataTable(sorgu, Data)
+                If IsNothing(dt) Then Return False
                 For i = 0 To 1
                     ConstraitSil(dbl)
                     Dim sayi As Integer

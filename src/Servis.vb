@@ -232,7 +232,7 @@ Public Class Servis
             Next
             I.Hst = _hst
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     Private Sub GNC_POS_Click(sender As Object, e As EventArgs) Handles GNC_POS.Click
@@ -254,7 +254,7 @@ Public Class Servis
             Next
             I.Hst = _hst
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     Private Sub DATA_EditValueChanged(sender As Object, e As EventArgs) Handles DATA.EditValueChanged
@@ -338,7 +338,8 @@ Public Class Servis
             Else
                 hatalar.Items.Add("RAPORLAR NETTEN     A L I N A M A D I".ToString())
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -425,7 +426,7 @@ Public Class Servis
     End Sub
 
     Public Sub Install(ByVal instal As Boolean)
-        Dim args As String = Path.Combine(RuntimeEnvironment.GetRuntimeDirectory(), "ngen.exe") + (If(instal, " install", " uninstall")) + " " + Path.Combine(Application.StartupPath, "P_POS.exe")
+        Dim args As String = Path.Combine(RuntimeEnvironment.GetRuntimeDirectory(), "ngen.exe") + (If(instal, " install", " uninstall")) + " """ + Path.Combine(Application.StartupPath, "P_POS.exe") + """"
         Dim startInfo As New ProcessStartInfo With {
             .CreateNoWindow = True,
             .FileName = "cmd.exe",

@@ -8,6 +8,8 @@ Public Class ArsivTest
         TazeVeri()
         Calistir(Sub()
                      Dim f = YeniServis()
+                     ' An older script beside the program gives way to the archive's.
+                     File.WriteAllText(Path.Combine(Klasor, "INDEX107.txt"), "")
                      f.INDEXLE.PerformClick()
                      Assert.Contains("****** C O M P L A T E ******", Satirlar(f))
                      Assert.Equal(7L, Deger(Indeksler))
@@ -58,7 +60,13 @@ Public Class ArsivTest
         TazeVeri()
         Calistir(Sub()
                      Dim f = YeniServis()
-                     f.RaporlariNettenAl.PerformClick()
+                     ' Started from another folder, the archive still lands beside the program.
+                     Environment.CurrentDirectory = Path.GetTempPath()
+                     Try
+                         f.RaporlariNettenAl.PerformClick()
+                     Finally
+                         Environment.CurrentDirectory = Klasor
+                     End Try
                      Assert.Contains("İ Ş L E M       T A M A M L A N D I", Satirlar(f))
                      Assert.Equal("3,101,102,103", Liste("SELECT ID FROM RAPOR_LISTE ORDER BY ID"))
                      Assert.Equal("14,15,111,112,113,114,115,116", Liste("SELECT ID FROM RAPOR_ALAN ORDER BY ID"))
@@ -95,6 +103,10 @@ Public Class ArsivTest
                      Assert.Equal(4L, Deger("SELECT count(*) FROM sys.foreign_keys WHERE is_not_trusted=0"))
                      Assert.Equal(50L, Deger("SELECT count(*) FROM SEQUNCES"))
                      Assert.Contains("C O M P L A T E", Satirlar(f))
+                     ' With the list to restore them unreadable, no constraint is dropped.
+                     Sorgu("DROP PROCEDURE ALL_CONSTRAIT_ADD")
+                     f.demo_datayi_bosalt.PerformClick()
+                     Assert.Equal(4L, Deger("SELECT count(*) FROM sys.foreign_keys WHERE is_not_trusted=0"))
                  End Sub)
     End Sub
 
@@ -108,6 +120,9 @@ Public Class ArsivTest
                      Assert.Equal(0L, Deger("SELECT count(*) FROM STOK"))
                      Assert.Equal(0L, Deger("SELECT count(*) FROM FIS"))
                      Assert.Equal(Deger("SELECT VARSAYILANCARI FROM FIRMASABITLERI"), Deger("SELECT ID FROM CARI"))
+                     Sorgu("DROP PROCEDURE ALL_CONSTRAIT_ADD")
+                     Assert.False(islem.TumDatayiBosalt(f.TumDataIcinBosaltilacakTablolar()))
+                     Assert.Equal(4L, Deger("SELECT count(*) FROM sys.foreign_keys"))
                  End Sub)
     End Sub
 End Class

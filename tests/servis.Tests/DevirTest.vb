@@ -34,6 +34,8 @@ Public Class DevirTest
     <Fact>
     Public Sub Devir_acik_belgeleri_bakiyeleri_ve_sayimlari_tasir()
         TazeVeri()
+        Sorgu("ALTER TABLE SIPARIS ALTER COLUMN ACIKLAMA nvarchar(MAX)", "YENI")
+        Sorgu("ALTER TABLE SAYIM ALTER COLUMN ACIKLAMA nvarchar(300)", "YENI")
         Dim d = Devir(Sub(f)
                           Assert.Equal(2, CType(f.PROJE.Properties.DataSource, DataTable).Rows.Count)
                           f.PROJE.EditValue = 32
@@ -43,8 +45,8 @@ Public Class DevirTest
                           Next
                       End Sub)
         Assert.True(d.YAP.Items.Contains("***İşlem sırası tamamlandı ***index atılacak"))
-        ' Columns widened to ESKI's widths.
-        Assert.Equal("FINANS_DETAY:-1,FIS:250,FIS_DETAY:24,SAYIM_DETAY:24,STOK_BARKOD:24", Liste("SELECT TABLE_NAME || ':' || CHARACTER_MAXIMUM_LENGTH FROM INFORMATION_SCHEMA.COLUMNS WHERE (COLUMN_NAME='BARKOD' AND TABLE_NAME<>'POS_GECICI_DETAY') OR (COLUMN_NAME='ACIKLAMA' AND TABLE_NAME IN ('FIS','FINANS_DETAY')) ORDER BY TABLE_NAME", "YENI"))
+        ' Columns widened to ESKI's widths, never narrowed.
+        Assert.Equal("FINANS_DETAY:-1,FIS:250,FIS_DETAY:24,SAYIM:300,SAYIM_DETAY:24,SIPARIS:-1,STOK_BARKOD:24", Liste("SELECT TABLE_NAME || ':' || CHARACTER_MAXIMUM_LENGTH FROM INFORMATION_SCHEMA.COLUMNS WHERE (COLUMN_NAME='BARKOD' AND TABLE_NAME<>'POS_GECICI_DETAY') OR (COLUMN_NAME='ACIKLAMA' AND TABLE_NAME IN ('FIS','FINANS_DETAY','SAYIM','SIPARIS')) ORDER BY TABLE_NAME", "YENI"))
         ' Open cheques and notes only, each kind of each cash box under a FINANS header of its own.
         Assert.Equal("7001,7003", Liste("SELECT ID FROM FINANS_CEK ORDER BY ID", "YENI"))
         Assert.Equal("7101,7102", Liste("SELECT ID FROM FINANS_SENET ORDER BY ID", "YENI"))
