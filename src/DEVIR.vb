@@ -428,11 +428,10 @@ Public Class DEVIR
            {"TARIH", TRH.EditValue}
         }
 
-        For Each _kaynakTablo In tables
-            Dim kaynakTablo As String = _kaynakTablo
+        For Each kaynakTablo As String In tables
             ' Replace removes every "DEVIR_", not just the prefix. None of the names contain it
             ' twice.
-            Dim hedefTablo As String = kaynakTablo.ToString.Replace("DEVIR_", "")
+            Dim hedefTablo As String = kaynakTablo.Replace("DEVIR_", "")
 
             YAP.Items.Add("......" & hedefTablo & " alınıyor")
             Application.DoEvents()
@@ -615,12 +614,12 @@ Public Class DEVIR
         Next
 
         If Not esk Then
-            ESKI.Text = "ESKI isimli con.str yok".ToString
+            ESKI.Text = "ESKI isimli con.str yok"
             BASLA.Enabled = False
         End If
 
         If Not yeniVar Then
-            YENI.Text = "YENI isimli con.str yok".ToString
+            YENI.Text = "YENI isimli con.str yok"
             BASLA.Enabled = False
         Else
             ' PROJE and LOKASYON are filled from YENI. Their selected values go into every FINANS

@@ -67,7 +67,7 @@ Public Class DownloadFile
         End Try
     End Function
 
-    Public Function Unzip(netFileName As String)
+    Public Function Unzip(netFileName As String) As Boolean
         If netFileName.EndsWith(".rar") OrElse netFileName.EndsWith(".zip") Then
             UnRar(System.Windows.Forms.Application.StartupPath, Path.Combine(System.Windows.Forms.Application.StartupPath, netFileName))
             Return True
@@ -82,7 +82,7 @@ Public Class DownloadFile
         Dim _UnRarFile As String = _RegistryKey.GetValue("").ToString
         _UnRarFile = _UnRarFile.Substring(1, _UnRarFile.Length - 7)
         _RegistryKey.Close()
-        Dim _Param As String = Convert.ToString(Convert.ToString(" X -o+ """) & rarPaht & """  """) & workingDirectory & """"
+        Dim _Param As String = " X -o+ """ & rarPaht & """  """ & workingDirectory & """"
         Dim _StartInfo As ProcessStartInfo = New ProcessStartInfo
         _StartInfo.UseShellExecute = False
         _StartInfo.FileName = _UnRarFile

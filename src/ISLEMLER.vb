@@ -64,7 +64,7 @@ Public Class ISLEMLER
         ' becomes 3125, giving INDEX3125.rar and then INDEX3125.txt.
         Dim SurumNo = dbl.GetString("SELECT VERSION FROM VERSION", Data).Replace(".", "").Replace(",", "")
         Servis.Text = SurumNo
-        Dim f = "INDEX".ToString + SurumNo.ToString + ".rar"
+        Dim f = "INDEX" + SurumNo + ".rar"
         ' Nothing is dropped when the archive cannot be fetched.
         If DosyayiNettenIndir(f) Then
             If Not IsNothing(p) Then
@@ -81,7 +81,7 @@ Public Class ISLEMLER
                 If connection.Name = Data Then
                     Dim connectionString = connection.ToString
                     Dim builder = New SqlClient.SqlConnectionStringBuilder(connectionString)
-                    dtbaseNAme = builder.InitialCatalog.ToString()
+                    dtbaseNAme = builder.InitialCatalog
                 End If
             Next
             If dtbaseNAme <> "" Then
@@ -97,7 +97,7 @@ Public Class ISLEMLER
                 End If
             End If
             If Data <> "" Then
-                f = "INDEX".ToString + SurumNo.ToString + ".txt"
+                f = "INDEX" + SurumNo + ".txt"
                 DegistiEvent("İndexler yeniden oluşturuluyor")
                 Index_Uygula(f, "GO-GO", p) 'indexleri yeniden olustur
             End If
@@ -334,11 +334,7 @@ Public Class ISLEMLER
                     If InStr(sql, " FOREIGN KEY ") > 0 And InStr(sql, " WITH CHECK  ADD CONSTRAINT ") > 0 Then
                         DegistiEvent("BUTUNLUK SORUNU :" + sql)
                         sql = sql.Replace(" WITH CHECK  ADD CONSTRAINT ", " WITH NOCHECK  ADD CONSTRAINT ")
-                        If DatadaYap(sql, firma) Then
-                            Return True
-                        Else
-                            Return False
-                        End If
+                        Return DatadaYap(sql, firma)
                     End If
                     ' Constraint-drop failures are left out of the report; every other failure is
                     ' reported with its statement.
@@ -519,11 +515,7 @@ Public Class ISLEMLER
 	                        [ID] ASC
                         )WITH (PAD_INDEX = OFF, STATISTICS_NORECOMPUTE = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS = ON, ALLOW_PAGE_LOCKS = ON) ON [PRIMARY]
                         ) ON [PRIMARY]"
-            If dbl.SaveRow(sorgu, Data) Then
-                Return True
-            Else
-                Return False
-            End If
+            Return dbl.SaveRow(sorgu, Data)
         Else
             Return False
         End If

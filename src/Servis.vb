@@ -84,14 +84,14 @@ Public Class Servis
             Catch ex As System.Exception
                 Dim h As Boolean = True
                 For Each s As String In _arr
-                    If CType(InStr(ex.Message, s), Integer) > 0 Then
+                    If InStr(ex.Message, s) > 0 Then
                         h = False
                         Exit For
                     End If
                 Next
                 If h Then
                     If (InStr(sql, " FOREIGN KEY ") > 0) And (InStr(sql, " WITH CHECK  ADD CONSTRAINT ") > 0) Then
-                        hatalar.Items.Add("BUTUNLUK SORUNU :".ToString & sql)
+                        hatalar.Items.Add("BUTUNLUK SORUNU :" & sql)
                         HATA_SAYISI.Text = CType(HATA_SAYISI.Text, Integer) + 1
                         sql = sql.Replace(" WITH CHECK  ADD CONSTRAINT ", " WITH NOCHECK  ADD CONSTRAINT ")
                         Call Guncelle(sql, firma)
@@ -109,7 +109,7 @@ Public Class Servis
             Exit Sub
         End If
         hatalar.Items.Clear()
-        hatalar.Items.Add("*** Demo data boşaltılıyor ***".ToString())
+        hatalar.Items.Add("*** Demo data boşaltılıyor ***")
         I.Data = DATA.Text.Trim
         I.DemoDatayiBosalt(PB)
         I.SequencesYenile()
@@ -143,7 +143,7 @@ Public Class Servis
         End If
         hatalar.Items.Clear()
         hatalar.Items.Add("Barkodlar hareketlere isleniyor")
-        PBValue_Maximum((1))
+        PBValue_Maximum(1)
         Dim dl As DataLayer = New DataLayer()
         dl.GetDataTable("BOS_BARKODLARI_KONTROL_ET", DATA.Text)
         PbValue()
@@ -171,7 +171,7 @@ Public Class Servis
     End Sub
     Private Sub DATAONAR_Click(sender As Object, e As EventArgs) Handles DATAONAR.Click
         hatalar.Items.Clear()
-        PBValue_Maximum((6))
+        PBValue_Maximum(6)
         Dim _datalayer As DataLayer = New DataLayer()
         Dim _str As String = "EXEC SP_RESETSTATUS 'XX-XX-XX'"
         PbValue()
@@ -225,7 +225,7 @@ Public Class Servis
                 End If
                 Dim s As New SqlClient.SqlConnectionStringBuilder(css.ToString)
                 Dim tokens As String() = Split(s.DataSource & "\", "\")
-                If SystemInformation.ComputerName.ToString = tokens(0) Then
+                If SystemInformation.ComputerName = tokens(0) Then
                     DATA.Properties.Items.Add(css.Name)
                     _hst.Add(css.Name, tokens(0))
                 End If
@@ -246,7 +246,7 @@ Public Class Servis
                 If css.Name = "LOCAL" Then
                     Dim s As New SqlClient.SqlConnectionStringBuilder(css.ToString)
                     Dim tokens As String() = Split(s.DataSource & "\", "\")
-                    If SystemInformation.ComputerName.ToString = tokens(0) Then
+                    If SystemInformation.ComputerName = tokens(0) Then
                         DATA.Properties.Items.Add(css.Name)
                         _hst.Add(css.Name, tokens(0))
                     End If
@@ -258,7 +258,7 @@ Public Class Servis
         End Try
     End Sub
     Private Sub DATA_EditValueChanged(sender As Object, e As EventArgs) Handles DATA.EditValueChanged
-        I.Data = DATA.Text.ToString
+        I.Data = DATA.Text
     End Sub
 
     Private Sub INDEXLE_Click(sender As Object, e As EventArgs) Handles INDEXLE.Click
@@ -292,14 +292,14 @@ Public Class Servis
             Me.Text = v
             hatalar.Items.Clear()
             Dim basarili As Boolean = True
-            Dim fileName As String = Application.StartupPath & "/rapor" & v.ToString.Replace(".", "").Replace(",", "") & ".txt"
-            Dim rarName As String = "rapor" & v.ToString.Replace(".", "").Replace(",", "") & ".rar"
+            Dim fileName As String = Application.StartupPath & "/rapor" & v & ".txt"
+            Dim rarName As String = "rapor" & v & ".rar"
 
             If Local.Checked Then
                 hatalar.Items.Add("Dosya rardan cikariliyor")
                 basarili = DownloadFile.GetInstance.Unzip(rarName)
             Else
-                hatalar.Items.Add("Raporlar netten alınıyor".ToString())
+                hatalar.Items.Add("Raporlar netten alınıyor")
                 If File.Exists(fileName) Then
                     File.Delete(fileName)
                 End If
@@ -310,9 +310,9 @@ Public Class Servis
 
             If basarili AndAlso File.Exists(fileName) Then
                 Try
-                    hatalar.Items.Add("Raporlar dataya işleniyor".ToString())
+                    hatalar.Items.Add("Raporlar dataya işleniyor")
                     Application.DoEvents()
-                    For Each FC In Regex.Split(File.ReadAllText(fileName), ("^\s*GO\s*$"), (RegexOptions.IgnoreCase Or RegexOptions.Multiline))
+                    For Each FC In Regex.Split(File.ReadAllText(fileName), "^\s*GO\s*$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
                         If FC.Trim <> "" Then
                             Try
                                 If InStr(FC, "ROP TABLE [dbo].[RAPOR_ALAN") > 0 Then
@@ -331,12 +331,12 @@ Public Class Servis
                             End Try
                         End If
                     Next
-                    hatalar.Items.Add("İ Ş L E M       T A M A M L A N D I".ToString())
+                    hatalar.Items.Add("İ Ş L E M       T A M A M L A N D I")
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
             Else
-                hatalar.Items.Add("RAPORLAR NETTEN     A L I N A M A D I".ToString())
+                hatalar.Items.Add("RAPORLAR NETTEN     A L I N A M A D I")
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -348,7 +348,7 @@ Public Class Servis
         hatalar.Items.Add("E Fatura kullanici listesi siliniyor")
         Dim g As DataLayer = New DataLayer
         g.SaveRow("DELETE FROM EFATURA_KULLANICI_LISTESI", DATA.Text)
-        hatalar.Items.Add("İ Ş L E M       T A M A M L A N D I".ToString())
+        hatalar.Items.Add("İ Ş L E M       T A M A M L A N D I")
     End Sub
     Public Function TumDataIcinBosaltilacakTablolar() As List(Of String)
         Return New List(Of String) From {
@@ -406,7 +406,7 @@ Public Class Servis
         hatalar.Items.Clear()
         Dim g As DataLayer = New DataLayer
         g.SaveRow("EXEC POS_SERVIS_GECI_DATA_BOSALT", DATA.Text)
-        hatalar.Items.Add("İ Ş L E M   T A M A M L A N D I".ToString())
+        hatalar.Items.Add("İ Ş L E M   T A M A M L A N D I")
     End Sub
 
     Private Sub hatalar_DoubleClick(sender As Object, e As EventArgs) Handles hatalar.DoubleClick
