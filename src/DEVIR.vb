@@ -134,10 +134,10 @@ Public Class DEVIR
             ' ESKI, which assumes the same location IDs exist in both databases.
             Dim lokasyonlar As DataTable = _dbl.GetDataTable("Select ID FROM LOKASYON WHERE (FIZIKI_MI = 1)", YENI.Text)
 
-            For MagazaSayisi As Integer = 0 To lokasyonlar.Rows.Count - 1
+            For lokasyonIndex As Integer = 0 To lokasyonlar.Rows.Count - 1
 
                 Dim dtSorguParametreleri As Hashtable = New Hashtable() From {
-                    {"LOKASYON", lokasyonlar.Rows(MagazaSayisi)!ID.ToString}
+                    {"LOKASYON", lokasyonlar.Rows(lokasyonIndex)!ID.ToString}
                 }
                 Dim Stoklar As DataTable
 
@@ -154,50 +154,50 @@ Public Class DEVIR
 
                 ' A location with no stock rows gets no count sheet at all.
                 If Not IsNothing(Stoklar) AndAlso Stoklar.Rows.Count > 0 Then
-                    Dim stokSaymaFisiFromHasTable As New Hashtable
+                    Dim sayimFisi As New Hashtable
 
-                    Dim stokSaymaFisleriAif As New ArrayList
+                    Dim sayimSatirlari As New ArrayList
 
                     ' The header goes first in the list. Its details carry "FOREGEN_KEY" in SAYIM
                     ' instead of an ID, the same pattern as FINANS / FINANS_DETAY below.
-                    stokSaymaFisiFromHasTable.Add("ID", 0)
-                    stokSaymaFisiFromHasTable.Add("LOKASYON", lokasyonlar.Rows(MagazaSayisi)!ID.ToString)
-                    stokSaymaFisiFromHasTable.Add("TARIH", TRH.EditValue)
-                    stokSaymaFisiFromHasTable.Add("ACIKLAMA", "Devir")
-                    stokSaymaFisiFromHasTable.Add("TABLO", "SAYIM")
-                    stokSaymaFisiFromHasTable.Add("IS", "S")
+                    sayimFisi.Add("ID", 0)
+                    sayimFisi.Add("LOKASYON", lokasyonlar.Rows(lokasyonIndex)!ID.ToString)
+                    sayimFisi.Add("TARIH", TRH.EditValue)
+                    sayimFisi.Add("ACIKLAMA", "Devir")
+                    sayimFisi.Add("TABLO", "SAYIM")
+                    sayimFisi.Add("IS", "S")
 
-                    stokSaymaFisleriAif.Add(stokSaymaFisiFromHasTable)
+                    sayimSatirlari.Add(sayimFisi)
 
-                    For StokSayisi As Integer = 0 To Stoklar.Rows.Count - 1
+                    For stokIndex As Integer = 0 To Stoklar.Rows.Count - 1
 
-                        Dim cStokSorguParametresiFromObject As New Hashtable
-                        Dim kaynakRow As DataRow = Stoklar.Rows(StokSayisi)
+                        Dim sayimDetay As New Hashtable
+                        Dim kaynakRow As DataRow = Stoklar.Rows(stokIndex)
 
-                        cStokSorguParametresiFromObject.Add("ID", 0)
-                        cStokSorguParametresiFromObject.Add("SAYIM", "FOREGEN_KEY")
-                        cStokSorguParametresiFromObject.Add("KOD", "")
-                        cStokSorguParametresiFromObject.Add("STOK", kaynakRow!STOK)
-                        cStokSorguParametresiFromObject.Add("BARKOD", kaynakRow!BARKOD)
-                        cStokSorguParametresiFromObject.Add("ACIKLAMA", "")
-                        cStokSorguParametresiFromObject.Add("KOLI_BARKODU", "")
-                        cStokSorguParametresiFromObject.Add("STOK_BIRIM", kaynakRow!STOK_BIRIM)
-                        cStokSorguParametresiFromObject.Add("CARPAN", kaynakRow!CARPAN)
-                        cStokSorguParametresiFromObject.Add("KAB", "")
-                        cStokSorguParametresiFromObject.Add("HK_MIKTAR_FIS", "")
-                        cStokSorguParametresiFromObject.Add("MIKTAR", kaynakRow!MIKTAR)
-                        cStokSorguParametresiFromObject.Add("SERINO_ZORUNLU", kaynakRow!SERINO_ZORUNLU)
-                        cStokSorguParametresiFromObject.Add("SERI_NO", kaynakRow!SERINO)
-                        cStokSorguParametresiFromObject.Add("PARTINO", kaynakRow!PARTINO)
-                        cStokSorguParametresiFromObject.Add("PARTINO_ZORUNLU", kaynakRow!PARTINO_ZORUNLU)
-                        cStokSorguParametresiFromObject.Add("TABLO", "SAYIM_DETAY")
-                        cStokSorguParametresiFromObject.Add("IS", "S")
+                        sayimDetay.Add("ID", 0)
+                        sayimDetay.Add("SAYIM", "FOREGEN_KEY")
+                        sayimDetay.Add("KOD", "")
+                        sayimDetay.Add("STOK", kaynakRow!STOK)
+                        sayimDetay.Add("BARKOD", kaynakRow!BARKOD)
+                        sayimDetay.Add("ACIKLAMA", "")
+                        sayimDetay.Add("KOLI_BARKODU", "")
+                        sayimDetay.Add("STOK_BIRIM", kaynakRow!STOK_BIRIM)
+                        sayimDetay.Add("CARPAN", kaynakRow!CARPAN)
+                        sayimDetay.Add("KAB", "")
+                        sayimDetay.Add("HK_MIKTAR_FIS", "")
+                        sayimDetay.Add("MIKTAR", kaynakRow!MIKTAR)
+                        sayimDetay.Add("SERINO_ZORUNLU", kaynakRow!SERINO_ZORUNLU)
+                        sayimDetay.Add("SERI_NO", kaynakRow!SERINO)
+                        sayimDetay.Add("PARTINO", kaynakRow!PARTINO)
+                        sayimDetay.Add("PARTINO_ZORUNLU", kaynakRow!PARTINO_ZORUNLU)
+                        sayimDetay.Add("TABLO", "SAYIM_DETAY")
+                        sayimDetay.Add("IS", "S")
 
-                        stokSaymaFisleriAif.Add(cStokSorguParametresiFromObject)
+                        sayimSatirlari.Add(sayimDetay)
                     Next
 
                     ' One Save per location, holding the header plus all of its detail rows.
-                    _dbl.Save(stokSaymaFisleriAif, "", YENI.Text)
+                    _dbl.Save(sayimSatirlari, "", YENI.Text)
                 End If
             Next
 
@@ -238,7 +238,7 @@ Public Class DEVIR
 
                 'FINANS
                 Dim cariFinansHashTable As New Hashtable
-                Dim cariFinansAif As New ArrayList
+                Dim cariFinansSatirlari As New ArrayList
 
                 cariFinansHashTable.Add("ID", 0)
                 cariFinansHashTable.Add("PROJE", PROJE.EditValue)
@@ -253,13 +253,13 @@ Public Class DEVIR
                 cariFinansHashTable.Add("IS", "S")
                 cariFinansHashTable.Add("TABLO", "FINANS")
 
-                cariFinansAif.Add(cariFinansHashTable)
+                cariFinansSatirlari.Add(cariFinansHashTable)
 
                 'FINANS DETAY
-                For CariSayisi As Integer = 0 To cariler.Rows.Count - 1
+                For cariIndex As Integer = 0 To cariler.Rows.Count - 1
 
-                    Dim dovizAd As Long = cariler.Rows(CariSayisi)!DOVIZ_AD
-                    Dim Bakiye As Decimal = cariler.Rows(CariSayisi)!BAKIYE
+                    Dim dovizAd As Long = cariler.Rows(cariIndex)!DOVIZ_AD
+                    Dim Bakiye As Decimal = cariler.Rows(cariIndex)!BAKIYE
 
                     ' The sum is read from YENI's FINANS_DETAY_W, which at this point holds the
                     ' cheque and note details inserted earlier. Example: an ESKI balance of 1000
@@ -268,7 +268,7 @@ Public Class DEVIR
                     If CEKLERI_AL.EditValue OrElse SENETLERI_AL.EditValue Then 'CEK VE SENETLER SONRA ALINACAGI ICIN BAKIYEDEN INDIRILIR
                         Dim acikSenetKartBakiyesi As Decimal = _dbl.GetDecimal("SELECT SUM(FINANS_DETAY_W.BORC)-SUM(FINANS_DETAY_W.ALACAK) AS BAKIYE " &
                                                                                "FROM FINANS_DETAY_W " &
-                                                                               "WHERE FINANS_DETAY_W.KART =" & cariler.Rows(CariSayisi)!ID.ToString & " AND FINANS_DETAY_W.DOVIZ_AD  =" & dovizAd.ToString, YENI.Text)
+                                                                               "WHERE FINANS_DETAY_W.KART =" & cariler.Rows(cariIndex)!ID.ToString & " AND FINANS_DETAY_W.DOVIZ_AD  =" & dovizAd.ToString, YENI.Text)
                         Bakiye -= acikSenetKartBakiyesi
                     End If
 
@@ -292,38 +292,38 @@ Public Class DEVIR
 
                         ' For a TIP other than 1, 2 or 3, the row is still added, without card
                         ' sides or FINANS_ISLEM_TURU.
-                        Select Case CInt(cariler.Rows(CariSayisi)!TIP)
+                        Select Case CInt(cariler.Rows(cariIndex)!TIP)
                             Case 1 'CARI
                                 ' The sign picks the sides and the amount goes in as an absolute
                                 ' value. Example: a TIP 1 card at -250 gives devirMasrafKarti as
                                 ' debtor, the card as creditor, TUTAR 250 and type 63.
                                 If Bakiye > 0 Then 'alacaklı
-                                    cCariFinansHashTable.Add("KART_BORCLU", cariler.Rows(CariSayisi)!ID)
+                                    cCariFinansHashTable.Add("KART_BORCLU", cariler.Rows(cariIndex)!ID)
                                     cCariFinansHashTable.Add("KART_ALACAKLI", devirMasrafKarti)
                                     cCariFinansHashTable.Add("FINANS_ISLEM_TURU", 62) 'TIP
                                 Else 'borclu
                                     cCariFinansHashTable.Add("KART_BORCLU", devirMasrafKarti)
-                                    cCariFinansHashTable.Add("KART_ALACAKLI", cariler.Rows(CariSayisi)!ID)
+                                    cCariFinansHashTable.Add("KART_ALACAKLI", cariler.Rows(cariIndex)!ID)
                                     cCariFinansHashTable.Add("FINANS_ISLEM_TURU", 63) 'TIP
                                 End If
                             Case 2 'PROJE 
                                 If Bakiye > 0 Then 'alacaklı SATICIYA ÖDENMELİ
-                                    cCariFinansHashTable.Add("KART_BORCLU", cariler.Rows(CariSayisi)!ID)
+                                    cCariFinansHashTable.Add("KART_BORCLU", cariler.Rows(cariIndex)!ID)
                                     cCariFinansHashTable.Add("KART_ALACAKLI", devirMasrafKarti)
                                     cCariFinansHashTable.Add("FINANS_ISLEM_TURU", 64) 'TIP
                                 Else 'borclu MÜŞTERİ ALINMALI
                                     cCariFinansHashTable.Add("KART_BORCLU", devirMasrafKarti)
-                                    cCariFinansHashTable.Add("KART_ALACAKLI", cariler.Rows(CariSayisi)!ID)
+                                    cCariFinansHashTable.Add("KART_ALACAKLI", cariler.Rows(cariIndex)!ID)
                                     cCariFinansHashTable.Add("FINANS_ISLEM_TURU", 107) 'TIP
                                 End If
                             Case 3 'SUBE Lokasyona Transfer
                                 If Bakiye > 0 Then
-                                    cCariFinansHashTable.Add("KART_BORCLU", cariler.Rows(CariSayisi)!ID)
+                                    cCariFinansHashTable.Add("KART_BORCLU", cariler.Rows(cariIndex)!ID)
                                     cCariFinansHashTable.Add("KART_ALACAKLI", devirMasrafKarti)
                                     cCariFinansHashTable.Add("FINANS_ISLEM_TURU", 67) 'TIP
                                 Else
                                     cCariFinansHashTable.Add("KART_BORCLU", devirMasrafKarti)
-                                    cCariFinansHashTable.Add("KART_ALACAKLI", cariler.Rows(CariSayisi)!ID)
+                                    cCariFinansHashTable.Add("KART_ALACAKLI", cariler.Rows(cariIndex)!ID)
                                     cCariFinansHashTable.Add("FINANS_ISLEM_TURU", 113) 'TIP
                                 End If
                         End Select
@@ -339,11 +339,11 @@ Public Class DEVIR
                         cCariFinansHashTable.Add("ISLEM_TARIHI", TRH.EditValue)
                         cCariFinansHashTable.Add("IS", "S")
                         cCariFinansHashTable.Add("TABLO", "FINANS_DETAY")
-                        cariFinansAif.Add(cCariFinansHashTable)
+                        cariFinansSatirlari.Add(cCariFinansHashTable)
                     End If
                 Next
 
-                _dbl.Save(cariFinansAif, "", YENI.Text)
+                _dbl.Save(cariFinansSatirlari, "", YENI.Text)
 
                 ' "E" marks a failed Save. The flag is cleared so the next step does not see a
                 ' stale error.
@@ -498,20 +498,20 @@ Public Class DEVIR
         If SENETLERI_AL.EditValue Then
             YAP.Items.Add("---Açık senetler alınıyor")
 
-            For Each kasalatrowAY As DataRow In kasalarDataTable.Rows
-                YAP.Items.Add("---Kasa : " & kasalatrowAY!AD)
+            For Each kasa As DataRow In kasalarDataTable.Rows
+                YAP.Items.Add("---Kasa : " & kasa!AD)
                 Application.DoEvents()
 
                 ' Only FINANS_SENET rows of these types for this cash box are copied, with their
                 ' ESKI IDs.
-                Dim _Senetler As DataTable =
+                Dim senetler As DataTable =
                 _dbl.GetDataTable("SELECT ID,MUSTERI_EVRAGI,SAHIBI,ADRES,CIRO,TC,TARIH,DOVIZ_AD,TUTAR,FINANS_SENET_TURU,KASA_AD,CARI_ID,SENET_TANITIM_NO,MOBIL_MI,ACIKLAMA,GUN,SENET_NO 
-                                       FROM FINANS_SENET WHERE KASA_AD =" & kasalatrowAY!ID.ToString & " AND  FINANS_SENET_TURU IN(31,35,37,38,41,42,43)", ESKI.Text)
+                                       FROM FINANS_SENET WHERE KASA_AD =" & kasa!ID.ToString & " AND  FINANS_SENET_TURU IN(31,35,37,38,41,42,43)", ESKI.Text)
                 ' A cash box without notes gets no FINANS header.
-                If _Senetler.Rows.Count > 0 Then
+                If senetler.Rows.Count > 0 Then
 
                     _dbl.HataDurumu = ""
-                    _dbl.BulkInsertDataTable("FINANS_SENET", _Senetler, YENI.Text)
+                    _dbl.BulkInsertDataTable("FINANS_SENET", senetler, YENI.Text)
                     If _dbl.HataDurumu = "E" Then
                         BILGI.Items.Add("Senetler ALINAMADI")
                     Else
@@ -520,13 +520,13 @@ Public Class DEVIR
 
                         ' One FINANS header is created per cash box that had notes. Its new ID is
                         ' passed to the detail procedure so the details attach to it.
-                        Dim finansId As Long = FinansaEkleIdyiVer(CLng(kasalatrowAY!ID))
+                        Dim finansId As Long = FinansaEkleIdyiVer(CLng(kasa!ID))
                         ' 0 means the header Save failed.
                         If finansId > 0 Then
-                            _Senetler = _dbl.GetDataTable("EXEC DEVIR_FINANS_DETAY_SENET @FINANS=" & finansId & ",@KASA=" & kasalatrowAY!ID.ToString, ESKI.Text)
-                            If _Senetler.Rows.Count > 0 Then
+                            senetler = _dbl.GetDataTable("EXEC DEVIR_FINANS_DETAY_SENET @FINANS=" & finansId & ",@KASA=" & kasa!ID.ToString, ESKI.Text)
+                            If senetler.Rows.Count > 0 Then
                                 _dbl.HataDurumu = ""
-                                _dbl.BulkInsertDataTable("FINANS_DETAY", _Senetler, YENI.Text)
+                                _dbl.BulkInsertDataTable("FINANS_DETAY", senetler, YENI.Text)
                                 If _dbl.HataDurumu = "E" Then
                                     BILGI.Items.Add("Açık senet detayları ALINAMADI")
                                 End If
@@ -550,31 +550,31 @@ Public Class DEVIR
         If CEKLERI_AL.EditValue Then
             YAP.Items.Add("---Açık çekler alınıyor")
 
-            For Each kasalatrowAY As DataRow In kasalarDataTable.Rows
-                YAP.Items.Add("---Kasa : " & kasalatrowAY!AD)
+            For Each kasa As DataRow In kasalarDataTable.Rows
+                YAP.Items.Add("---Kasa : " & kasa!AD)
                 Application.DoEvents()
 
                 ' Same pattern as the notes: only these FINANS_CEK types per cash box, copied with
                 ' their ESKI IDs.
-                Dim _acikCekler As DataTable =
+                Dim acikCekler As DataTable =
                     _dbl.GetDataTable("SELECT ID,MUSTERI_EVRAGI,BANKA,SUBE,HESAPNO,SAHIBI,CIRO,CEK_NO,KESIDE_YERI,TARIH,DOVIZ_AD,TUTAR,FINANS_CEK_TURU,KASA_AD,CARI_ID,CEK_TANITIM_NO,VERGI_NUMARASI,MOBIL_MI,GUN
-                                  FROM FINANS_CEK  WHERE KASA_AD =" & kasalatrowAY!ID.ToString & " AND FINANS_CEK_TURU IN(17,21,23,24,27,28,29)", ESKI.Text)
-                If _acikCekler.Rows.Count > 0 Then
+                                  FROM FINANS_CEK  WHERE KASA_AD =" & kasa!ID.ToString & " AND FINANS_CEK_TURU IN(17,21,23,24,27,28,29)", ESKI.Text)
+                If acikCekler.Rows.Count > 0 Then
 
                     _dbl.HataDurumu = ""
-                    _dbl.BulkInsertDataTable("FINANS_CEK", _acikCekler, YENI.Text)
+                    _dbl.BulkInsertDataTable("FINANS_CEK", acikCekler, YENI.Text)
 
                     If _dbl.HataDurumu = "E" Then
                         BILGI.Items.Add("Açık Çekler ALINAMADI")
                     Else
                         YAP.Items.Add("---Açık Çek detayları alınıyor")
 
-                        Dim finansId As Long = FinansaEkleIdyiVer(CLng(kasalatrowAY!ID))
+                        Dim finansId As Long = FinansaEkleIdyiVer(CLng(kasa!ID))
                         If finansId > 0 Then
-                            _acikCekler = _dbl.GetDataTable("EXEC DEVIR_FINANS_DETAY_CEK @FINANS=" & finansId & ",@KASA=" & kasalatrowAY!ID.ToString, ESKI.Text)
-                            If _acikCekler.Rows.Count > 0 Then
+                            acikCekler = _dbl.GetDataTable("EXEC DEVIR_FINANS_DETAY_CEK @FINANS=" & finansId & ",@KASA=" & kasa!ID.ToString, ESKI.Text)
+                            If acikCekler.Rows.Count > 0 Then
                                 _dbl.HataDurumu = ""
-                                _dbl.BulkInsertDataTable("FINANS_DETAY", _acikCekler, YENI.Text)
+                                _dbl.BulkInsertDataTable("FINANS_DETAY", acikCekler, YENI.Text)
 
                                 If _dbl.HataDurumu = "E" Then
                                     BILGI.Items.Add("Açık Çek detayları ALINAMADI")
@@ -597,7 +597,7 @@ Public Class DEVIR
 
     Private Sub DEVIR_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         I.Hst = HasTable
-        Dim esk = False
+        Dim eskiVar = False
         Dim yeniVar = False
 
         TRH.EditValue = Date.Now.Date
@@ -606,14 +606,14 @@ Public Class DEVIR
         ' designer values "ESKI" and "YENI", which are then passed as connection names everywhere.
         For Each C As ConnectionStringSettings In ConfigurationManager.ConnectionStrings
             If C.Name.Trim = "ESKI" Then
-                esk = True
+                eskiVar = True
             End If
             If C.Name.Trim = "YENI" Then
                 yeniVar = True
             End If
         Next
 
-        If Not esk Then
+        If Not eskiVar Then
             ESKI.Text = "ESKI isimli con.str yok"
             BASLA.Enabled = False
         End If
@@ -632,7 +632,7 @@ Public Class DEVIR
 
     Private Function FinansaEkleIdyiVer(Optional kasaId As Long = 0) As Long
         Dim cariFinansHashTable As New Hashtable
-        Dim cariFinansAif As New ArrayList
+        Dim cariFinansSatirlari As New ArrayList
 
         cariFinansHashTable.Add("ID", 0)
         cariFinansHashTable.Add("PROJE", PROJE.EditValue)
@@ -647,11 +647,11 @@ Public Class DEVIR
         cariFinansHashTable.Add("IS", "S")
         cariFinansHashTable.Add("TABLO", "FINANS")
 
-        cariFinansAif.Add(cariFinansHashTable)
+        cariFinansSatirlari.Add(cariFinansHashTable)
 
         ' After a successful Save, HataDurumu holds the new FINANS ID as text. That is why it is
         ' converted with CLng below.
-        _dbl.Save(cariFinansAif, "", YENI.Text)
+        _dbl.Save(cariFinansSatirlari, "", YENI.Text)
 
         If _dbl.HataDurumu = "E" Then
             ' The same message appears whether cheques or notes called this method.
