@@ -77,12 +77,12 @@ Public Class DownloadFile
     End Function
 
 
-    Private Shared Sub UnRar(ByVal workingDirectory As String, ByVal rarPaht As String)
+    Private Shared Sub UnRar(ByVal workingDirectory As String, ByVal rarPath As String)
         Dim _RegistryKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("WinRAR\Shell\Open\Command")
         Dim _UnRarFile As String = _RegistryKey.GetValue("").ToString
         _UnRarFile = _UnRarFile.Substring(1, _UnRarFile.Length - 7)
         _RegistryKey.Close()
-        Dim _Param As String = " X -o+ """ & rarPaht & """  """ & workingDirectory & """"
+        Dim _Param As String = " X -o+ """ & rarPath & """  """ & workingDirectory & """"
         Dim _StartInfo As ProcessStartInfo = New ProcessStartInfo
         _StartInfo.UseShellExecute = False
         _StartInfo.FileName = _UnRarFile
@@ -96,8 +96,8 @@ Public Class DownloadFile
         _Process.WaitForExit()
         _Process.Dispose()
         Try
-            Dim _FtpFile As System.IO.FileInfo = New IO.FileInfo(rarPaht)
-            _FtpFile.Delete()
+            Dim _RarFile As System.IO.FileInfo = New IO.FileInfo(rarPath)
+            _RarFile.Delete()
         Catch _FileNotFoundException As System.IO.FileNotFoundException
             Throw _FileNotFoundException
         End Try

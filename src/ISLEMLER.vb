@@ -74,25 +74,25 @@ Public Class ISLEMLER
             DegistiEvent("İndexler alınıyor")
             IndexleriSil(dbl)
             DegistiEvent("Kontroller yapılıyor")
-            Dim dtbaseNAme As String = String.Empty
+            Dim veritabaniAdi As String = String.Empty
             ' Data is the name of a connection string. Its Initial Catalog gives the database
             ' name. With no match the name stays empty and the snapshot step is skipped.
             For Each connection As ConnectionStringSettings In System.Configuration.ConfigurationManager.ConnectionStrings
                 If connection.Name = Data Then
                     Dim connectionString = connection.ToString
                     Dim builder = New SqlClient.SqlConnectionStringBuilder(connectionString)
-                    dtbaseNAme = builder.InitialCatalog
+                    veritabaniAdi = builder.InitialCatalog
                 End If
             Next
-            If dtbaseNAme <> "" Then
-                Dim db = dbl.GetBoolen("SELECT is_read_committed_snapshot_on FROM sys.databases WHERE name= '" + dtbaseNAme.Replace("'", "''") + "'", Data)
+            If veritabaniAdi <> "" Then
+                Dim snapshotAcik = dbl.GetBoolen("SELECT is_read_committed_snapshot_on FROM sys.databases WHERE name= '" + veritabaniAdi.Replace("'", "''") + "'", Data)
 
-                If Not db Then
+                If Not snapshotAcik Then
                     DegistiEvent("Set READ_COMMITTED_SNAPSHOT ON")
                     ' The closing bracket is doubled to keep the name a single bracketed
                     ' identifier. SQL Server waits to apply this until no other connection uses
                     ' the database.
-                    Dim READ_COMMITTED_SNAPSHOT_ON As String = "ALTER DATABASE [" + dtbaseNAme.Replace("]", "]]") + "] Set READ_COMMITTED_SNAPSHOT On"
+                    Dim READ_COMMITTED_SNAPSHOT_ON As String = "ALTER DATABASE [" + veritabaniAdi.Replace("]", "]]") + "] Set READ_COMMITTED_SNAPSHOT On"
                     dbl.SaveRow(READ_COMMITTED_SNAPSHOT_ON, Data)
                 End If
             End If
@@ -180,10 +180,9 @@ Public Class ISLEMLER
         End If
     End Sub
     Public Function DemoDatayiBosalt(Optional ByVal p As ProgressBarControl = Nothing) As Boolean
-        Dim f = "demo_bosalt.txt"
-        Dim SellDBC As String = Path.Combine(Application.StartupPath, f)
+        Dim dosyaYolu As String = Path.Combine(Application.StartupPath, "demo_bosalt.txt")
         If DosyayiNettenIndir("demo_bosalt.rar") Then
-            If File.Exists(SellDBC) Then
+            If File.Exists(dosyaYolu) Then
                 Dim dbl = New DataLayer
                 Dim sorgu As String = "ALL_CONSTRAIT_ADD"
                 ' Read once, before the first ConstraitSil, and replayed after each pass to put
@@ -200,7 +199,7 @@ Public Class ISLEMLER
                         Dim strArray() As String
                         ' Splits on lines holding only GO, in any case, because GO is a batch
                         ' separator and not SQL the server accepts.
-                        strArray = Regex.Split(File.ReadAllText(SellDBC), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+                        strArray = Regex.Split(File.ReadAllText(dosyaYolu), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
                         If Not IsNothing(p) Then
                             p.Reset()
                             p.Properties.Maximum = strArray.Count
@@ -240,10 +239,9 @@ Public Class ISLEMLER
     End Function
 
     Public Function TumDatayiBosalt(ByVal bosaltilacakTablolar As List(Of String), Optional ByVal p As ProgressBarControl = Nothing) As Boolean
-        Dim f = "demo_bosalt.txt"
-        Dim SellDBC As String = Path.Combine(Application.StartupPath, f)
+        Dim dosyaYolu As String = Path.Combine(Application.StartupPath, "demo_bosalt.txt")
         If DosyayiNettenIndir("demo_bosalt.rar") Then
-            If File.Exists(SellDBC) Then
+            If File.Exists(dosyaYolu) Then
                 Dim dbl = New DataLayer
                 Dim sorgu As String = "ALL_CONSTRAIT_ADD"
                 Dim dt = dbl.GetDataTable(sorgu, Data)
@@ -252,7 +250,7 @@ Public Class ISLEMLER
                     ConstraitSil(dbl)
                     Dim sayi As Integer
                     Try
-                        Dim strArray() As String = Regex.Split(File.ReadAllText(SellDBC), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+                        Dim strArray() As String = Regex.Split(File.ReadAllText(dosyaYolu), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
                         If Not IsNothing(p) Then
                             p.Reset()
                             ' The bar covers both the script batches and the caller's statements.
@@ -384,7 +382,7 @@ Public Class ISLEMLER
     End Function
     Public Sub SequencesYenile()
         DegistiEvent(DateTime.Now.ToString)
-        Dim sorgularimiz As New List(Of String) From {
+        Dim sabitTablolar As New List(Of String) From {
             "STOK_GRUP",
             "STOK",
             "STOK_STOK_BIRIM",
@@ -413,14 +411,14 @@ Public Class ISLEMLER
 
             ' The fixed list is put first, so its tables claim their IDs before the others. Remove
             ' takes only the first match, so a name listed twice by the query stays twice.
-            Dim listesiniAl As List(Of String) = DataDapper.GetList(Of String)("SELECT name FROM SEQUNCES_YENILEME_TABLOLARI", Data)
-            For Each str As String In sorgularimiz
-                If listesiniAl.Contains(str) Then
-                    listesiniAl.Remove(str)
+            Dim yenilenecekTablolar As List(Of String) = DataDapper.GetList(Of String)("SELECT name FROM SEQUNCES_YENILEME_TABLOLARI", Data)
+            For Each str As String In sabitTablolar
+                If yenilenecekTablolar.Contains(str) Then
+                    yenilenecekTablolar.Remove(str)
                 End If
             Next
-            listesiniAl.InsertRange(0, sorgularimiz)
-            For Each tablo As String In listesiniAl
+            yenilenecekTablolar.InsertRange(0, sabitTablolar)
+            For Each tablo As String In yenilenecekTablolar
                 Dim sorgu As String
                 ' RESIM is keyed by IDX, not ID.
                 If tablo = "RESIM" Then

@@ -48,13 +48,13 @@ Public Class Servis
             MsgBox(ex.Source)
         End Try
     End Sub
-    Public Shared Sub BindConfiguration(Optional ByVal exen As String = "Erp12.exe.config")
+    Public Shared Sub BindConfiguration(Optional ByVal configDosyasi As String = "Erp12.exe.config")
         Dim exePath = Path.GetDirectoryName(AppDomain.CurrentDomain.GetData("APP_CONFIG_FILE").ToString())
-        Dim cinfoFile = Path.Combine(exePath, exen)
-        AppDomain.CurrentDomain.SetData("APP_CONFIG_FILE", cinfoFile)
+        Dim configYolu = Path.Combine(exePath, configDosyasi)
+        AppDomain.CurrentDomain.SetData("APP_CONFIG_FILE", configYolu)
         ' Mono reads the file name from the domain's own setup, which SetData leaves unchanged.
         Dim kurulum = GetType(AppDomain).GetProperty("SetupInformationNoCopy", BindingFlags.NonPublic Or BindingFlags.Instance)
-        If kurulum IsNot Nothing Then CType(kurulum.GetValue(AppDomain.CurrentDomain), AppDomainSetup).ConfigurationFile = cinfoFile
+        If kurulum IsNot Nothing Then CType(kurulum.GetValue(AppDomain.CurrentDomain), AppDomainSetup).ConfigurationFile = configYolu
     End Sub
     Private Shared Sub ResetConfiguration()
         ' Mono keeps the loaded configuration in configSystem; a new one reads the file again.
@@ -154,7 +154,7 @@ Public Class Servis
         DEVIR.ShowDialog()
     End Sub
 
-    Private Sub Sequenceskontrol_Click(sender As Object, e As EventArgs) Handles SequencesYenile.Click
+    Private Sub SequencesYenile_Click(sender As Object, e As EventArgs) Handles SequencesYenile.Click
 
         hatalar.Items.Clear()
         I.SequencesYenile()
@@ -343,7 +343,7 @@ Public Class Servis
         End Try
     End Sub
 
-    Private Sub demo_datayi_bosalt_eszamanlama_Click(sender As Object, e As EventArgs) Handles efaturaKulanicilariniBosalt.Click
+    Private Sub EfaturaKulanicilariniBosalt_Click(sender As Object, e As EventArgs) Handles efaturaKulanicilariniBosalt.Click
         hatalar.Items.Clear()
         hatalar.Items.Add("E Fatura kullanici listesi siliniyor")
         Dim g As DataLayer = New DataLayer
