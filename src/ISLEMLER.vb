@@ -115,8 +115,7 @@ Public Class ISLEMLER
         DegistiEvent("İndexler siliniyor")
         If IsNothing(dt) Then DegistiEvent("!!!!!! " + sorgu + "  : Calismadi !!!!! ")
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
-            Dim t = dt.Rows.Count - 1
-            For i = 0 To t
+            For i = 0 To dt.Rows.Count - 1
                 sorgu = dt.Rows(i)("ST").ToString()
                 If (Not dbl.SaveRow(sorgu, Data)) Then DegistiEvent(dt.Rows(i)("ST").ToString())
             Next
@@ -172,8 +171,7 @@ Public Class ISLEMLER
         Dim dt = dbl.GetDataTable(sorgu, Data)
         DegistiEvent("Constrait siliniyor")
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
-            Dim t = dt.Rows.Count - 1
-            For i = 0 To t
+            For i = 0 To dt.Rows.Count - 1
                 sorgu = dt.Rows(i)("ST").ToString()
                 If (Not dbl.SaveRow(sorgu, Data)) Then DegistiEvent(dt.Rows(i)("ST").ToString())
             Next
@@ -485,8 +483,7 @@ Public Class ISLEMLER
     End Function
     Private Sub TekTekAl(ByVal dbl As DataLayer, ByVal tablo As String, ByVal T As DataTable)
         DegistiEvent(tablo + " SEQUNCES TEK TEK ALINIYOR " + T.Rows.Count.ToString + " :::")
-        Dim t1 = T.Rows.Count - 1
-        For i = 0 To t1
+        For i = 0 To T.Rows.Count - 1
             Dim id As Long = T.Rows(i)("ID")
             Dim tblo As String = T.Rows(i)("TABLO").ToString
             Dim sorgu As String = "INSERT INTO SEQUNCES (ID, TABLO,KOD_PC) VALUES(" + id.ToString + ", '" + tblo.Replace("'", "''") + "',0)"

@@ -13,7 +13,7 @@ Public Class Servis
 
     Dim _hst As New Hashtable
     Dim _sifre As String = "9002032077"
-    Dim _arr As New ArrayList
+    Dim _yokSayilanHatalar As New ArrayList
     Private WithEvents I As New ISLEMLER
     Dim tire = False
     Private Sub Servis_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -82,14 +82,14 @@ Public Class Servis
                     com.ExecuteNonQuery()
                 End Using
             Catch ex As System.Exception
-                Dim h As Boolean = True
-                For Each s As String In _arr
+                Dim raporla As Boolean = True
+                For Each s As String In _yokSayilanHatalar
                     If InStr(ex.Message, s) > 0 Then
-                        h = False
+                        raporla = False
                         Exit For
                     End If
                 Next
-                If h Then
+                If raporla Then
                     If (InStr(sql, " FOREIGN KEY ") > 0) And (InStr(sql, " WITH CHECK  ADD CONSTRAINT ") > 0) Then
                         hatalar.Items.Add("BUTUNLUK SORUNU :" & sql)
                         HATA_SAYISI.Text = CType(HATA_SAYISI.Text, Integer) + 1
@@ -435,11 +435,11 @@ Public Class Servis
         }
 
         Try
-            Dim lancement As New Process With {
+            Dim ngenIslemi As New Process With {
                 .StartInfo = startInfo
             }
-            lancement.Start()
-            lancement.WaitForExit()
+            ngenIslemi.Start()
+            ngenIslemi.WaitForExit()
         Catch ex As Exception
             hatalar.Items.Add(ex.Message)
         End Try
